@@ -1,0 +1,150 @@
+Imports System.Net
+Imports System.Security.Cryptography.X509Certificates
+Imports System.Net.Security
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Text
+Public Class WebUSE
+
+    Public Delegate Sub GetDateEventHandler(ByVal dat() As Byte, ByVal i As Integer)
+    Public Event GetDate As GetDateEventHandler
+    Public Function MySend_Recv(ByVal meth As String, ByVal url As String, ByVal reqStr As String, ByRef reqByte() As Byte, ByVal oCookie As CookieContainer, ByRef suStr As String, ByVal dodown As Boolean) As Byte()
+        Dim oReq As HttpWebRequest = WebRequest.Create(url)
+        Dim oResp As HttpWebResponse
+        Dim oStemW As Stream
+
+        Dim oStem As Stream
+        '转联接对像
+        oReq.CookieContainer = oCookie
+        oReq.Method = meth
+            oReq.KeepAlive = False
+
+            oReq.Accept = "text/html, application/xhtml+xml, */*"
+            oReq.Referer = url
+            oReq.UserAgent = "Mozilla/4.0 (compatible; MSIE 7.0; Windows NT 5.1)"
+            oReq.ContentType = "text/xml"
+
+        Select Case meth
+            Case "GET"
+                Try
+                    oResp = DirectCast(oReq.GetResponse(), HttpWebResponse)
+                Catch ex As Exception
+                    Return Nothing
+                End Try
+
+                oCookie.Add(oResp.Cookies)
+                oStem = oResp.GetResponseStream
+            Case "POST"
+                oReq.ContentLength = 0
+                oStemW = oReq.GetRequestStream
+                If reqByte IsNot Nothing Then
+                    reqString(reqByte, oStemW)
+                Else
+                    reqString(reqStr, oStemW)
+                End If
+                oStemW.Close()
+                Try
+                    oResp = DirectCast(oReq.GetResponse(), HttpWebResponse)
+                Catch ex As Exception
+                    Return Nothing
+                End Try
+
+                oCookie.Add(oResp.Cookies)
+                oStem = oResp.GetResponseStream
+            Case Else
+                Return Nothing
+        End Select
+        Select Case oResp.ContentEncoding
+            Case "gzip"
+                oStem = New GZipStream(oStem, CompressionMode.Decompress)
+            Case "deflate"
+                oStem = New DeflateStream(oStem, CompressionMode.Decompress)
+        End Select
+        Dim bytebuff As Byte() = New Byte(1023) {}
+        Dim i As Integer
+        Dim dicNum As Integer = 0
+
+        Dim outbyte As Byte()
+        Dim tempbyt(0 To 1) As Byte
+        If dodown Then
+            i = oStem.Read(bytebuff, 0, 1024)
+            RaiseEvent GetDate(bytebuff, i)
+            While i > 0
+                i = oStem.Read(bytebuff, 0, 1024)
+                RaiseEvent GetDate(bytebuff, i)
+            End While
+            Return outbyte
+        Else
+            Using memweb As New IO.MemoryStream
+                i = oStem.Read(bytebuff, 0, 1024)
+
+                While i > 0
+                    dicNum += i
+                    memweb.Write(bytebuff, 0, i)
+                    i = oStem.Read(bytebuff, 0, 1024)
+                End While
+                outbyte = memweb.ToArray
+            End Using
+            suStr = ""
+
+            suStr = bytetToStr(outbyte, oResp.CharacterSet)
+            Return outbyte
+
+        End If
+
+    End Function
+    Private Function bytetToStr(ByRef outbyte() As Byte, Optional ByVal endcode As String = "gb2312") As String
+        Dim tempV As String = ""
+        Dim i As Integer
+        With Encoding.GetEncoding(endcode)
+            For i = 0 To outbyte.Length - 1
+                If outbyte(i) < 128 Then
+                    tempV += .GetString(outbyte, i, 1)
+                Else
+                    tempV += .GetString(outbyte, i, 2)
+                    i += 1
+                End If
+            Next i
+        End With
+        Return tempV
+    End Function
+    Public Function getFileLen(ByVal fileUrl As String, ByRef lastMod As Date) As Integer
+        Dim oReq As HttpWebRequest = WebRequest.Create(fileUrl)
+        Dim oResp As HttpWebResponse
+        Dim oCookie As New CookieContainer
+        Dim oStemW As Stream
+
+        Dim oStem As Stream
+
+        '转联接对像
+        oReq.CookieContainer = oCookie
+
+        With oReq
+            .Method = "GET"
+            .KeepAlive = False
+            .Accept = "text/html, application/xhtml+xml, */*"
+            .Referer = fileUrl
+            .UserAgent = "Mozilla/4.0 (compatible; MSIE 7.0; Windows NT 5.1)"
+            .ContentType = "text/xml"
+        End With
+
+        Try
+            oResp = DirectCast(oReq.GetResponse(), HttpWebResponse)
+        Catch ex As Exception
+            Return 0
+        End Try
+        oCookie.Add(oResp.Cookies)
+        oStem = oResp.GetResponseStream
+        lastMod = oResp.LastModified
+        Return oResp.ContentLength
+
+    End Function
+    Private Sub reqString(ByVal reqStr As String, ByVal oStemW As Stream)
+        Dim contt As Byte() = Encoding.UTF8.GetBytes(reqStr)
+        oStemW.Write(contt, 0, contt.Length)
+    End Sub
+    Private Sub reqString(ByVal reqStr As Byte(), ByVal oStemW As Stream)
+        oStemW.Write(reqStr, 0, reqStr.Length)
+    End Sub
+
+End Class
