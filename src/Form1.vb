@@ -54,7 +54,7 @@ GetNext:
             t1.Start()
             While Not DownloadDone
                 Application.DoEvents()
-                If (t1.ThreadState = ThreadState.Stopped) Then
+                If Not DownloadDone AndAlso t1.ThreadState = ThreadState.Stopped Then
                     DownloadDone = True
                     i += 1
                     If i <= 3 Then

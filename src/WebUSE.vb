@@ -35,7 +35,6 @@ Public Class WebUSE
                 oCookie.Add(oResp.Cookies)
                 oStem = oResp.GetResponseStream
             Case "POST"
-                oReq.ContentLength = 0
                 oStemW = oReq.GetRequestStream
                 If reqByte IsNot Nothing Then
                     reqString(reqByte, oStemW)
