@@ -18,15 +18,19 @@ Public Class UpDate
         Dim oCookie As New System.Net.CookieContainer
         Dim WEBUSE As New WebUSE
         Dim reStr As String = ""
-        WEBUSE.MySend_Recv("GET", fileListUrl, "", reByte, oCookie, reStr, False)
+        If WEBUSE.MySend_Recv("GET", fileListUrl, "", reByte, oCookie, reStr, False) Is Nothing Then
+            MsgBox("更新失败!")
+            Button1.Enabled = True
+            Exit Sub
+        End If
         Dim filelistArr() As String = reStr.Split(Chr(13))
         Dim i As Short
         Dim i2 As Integer
-        For i2 = 1 To filelistArr.Length - 1 Step 2
+        For i2 = 1 To filelistArr.Length - 2 Step 2
             i = 1
 GetNext:
             DownloadDone = False
-            Label1.Text = (i2 + 1) / 2 & "/" & (filelistArr.Length - 1) / 2
+            Label1.Text = (i2 + 1) / 2 & "/" & (filelistArr.Length - 1) \ 2
 
             ProgressBar1.Value = 0
             Dim dobj As New downloadF
@@ -47,7 +51,7 @@ GetNext:
                 GoTo getnext2
             End If
             StepID.Text = "0/" & dobj.filelen
-            ProgressBar1.Maximum = dobj.filelen
+            ProgressBar1.Maximum = Math.Max(dobj.filelen, 0)
             dobj.saveName = filelistArr(i2 + 1)
             dobj.f = Me
             Dim t1 As New Thread(AddressOf dobj.Down)
@@ -117,15 +121,15 @@ Class downloadF
         Else
             Try
                 If i > 0 Then
+                    aa.Write(dat, 0, i)
                     UpDate.ProgressBar1.Value += i
                     UpDate.StepID.Text = UpDate.ProgressBar1.Value & "/" & filelen
-                    aa.Write(dat, 0, i)
                     Console.WriteLine(UpDate.ProgressBar1.Value)
                 Else
                     aa.Close()
                     UpDate.DownloadDone = True
                 End If
-            Catch ex As Exception
+            Catch ex As ArgumentException
                 UpDate.ProgressBar1.Value = UpDate.ProgressBar1.Maximum
             End Try
         End If
@@ -141,6 +145,8 @@ Class downloadF
             webUse.MySend_Recv("GET", durl, "", reByte, oCookie, reStr, True)
         Catch ex As Exception
             MsgBox("更新错误,请稍后重试!")
+        Finally
+            If aa IsNot Nothing Then aa.Close()
         End Try
     End Sub
 

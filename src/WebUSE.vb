@@ -72,6 +72,7 @@ Public Class WebUSE
                 i = oStem.Read(bytebuff, 0, 1024)
                 RaiseEvent GetDate(bytebuff, i)
             End While
+            oResp.Close()
             Return outbyte
         Else
             Using memweb As New IO.MemoryStream
@@ -87,6 +88,7 @@ Public Class WebUSE
             suStr = ""
 
             suStr = bytetToStr(outbyte, oResp.CharacterSet)
+            oResp.Close()
             Return outbyte
 
         End If
@@ -94,16 +96,8 @@ Public Class WebUSE
     End Function
     Private Function bytetToStr(ByRef outbyte() As Byte, Optional ByVal endcode As String = "gb2312") As String
         Dim tempV As String = ""
-        Dim i As Integer
         With Encoding.GetEncoding(endcode)
-            For i = 0 To outbyte.Length - 1
-                If outbyte(i) < 128 Then
-                    tempV += .GetString(outbyte, i, 1)
-                Else
-                    tempV += .GetString(outbyte, i, 2)
-                    i += 1
-                End If
-            Next i
+            tempV = .GetString(outbyte)
         End With
         Return tempV
     End Function
@@ -135,7 +129,8 @@ Public Class WebUSE
         oCookie.Add(oResp.Cookies)
         oStem = oResp.GetResponseStream
         lastMod = oResp.LastModified
-        Return oResp.ContentLength
+        getFileLen = oResp.ContentLength
+        oResp.Close()
 
     End Function
     Private Sub reqString(ByVal reqStr As String, ByVal oStemW As Stream)

@@ -6,7 +6,7 @@ Module myapi
         Try
             doc.Load(XmlPath)
         Catch ex As Exception
-
+            If System.IO.File.Exists(XmlPath) Then Throw
             doc.LoadXml("<" & ElementName & "><MainConfig></MainConfig></" & ElementName & ">")
         End Try
         doc.Save(XmlPath)

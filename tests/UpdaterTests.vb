@@ -3,7 +3,7 @@ Public Class UpdaterTests
     Const Title As String = "雷鸣工作室自动更新程序"
     Shared ReadOnly Stamp As New Date(2020, 1, 2, 3, 4, 5, DateTimeKind.Utc)
 
-    ' What the site answers to a request: the bytes to send, dated Stamp, or Nothing for 404.
+    ' What the site answers to a request: the bytes to send, dated Stamp, or Nothing for 404. A path ending in .gz is sent as gzip.
     Shared answer As Func(Of HttpListenerRequest, Byte())
     Shared ReadOnly Url As String = Serve()
 
@@ -23,7 +23,8 @@ Public Class UpdaterTests
                                     If body Is Nothing Then
                                         c.Response.StatusCode = 404
                                     Else
-                                        c.Response.ContentType = "text/plain"
+                                        c.Response.ContentType = "text/plain; charset=utf-8"
+                                        If c.Request.Url.AbsolutePath.EndsWith(".gz") Then c.Response.AddHeader("Content-Encoding", "gzip")
                                         c.Response.Headers.Add("Last-Modified", Stamp.ToString("R"))
                                         c.Response.ContentLength64 = body.Length
                                         c.Response.OutputStream.Write(body, 0, body.Length)
@@ -82,7 +83,7 @@ Public Class UpdaterTests
     End Function
 
     <Fact>
-    Public Sub StartOpensTheWindow()
+    Public Sub StartOpensTheWindowAndKeepsABrokenUpdateset()
         Dim p As Process = StartPart(NewFolder("http://127.0.0.1:1/"))
         Try
             Assert.NotEqual("", WaitWindow(Title))
@@ -90,40 +91,53 @@ Public Class UpdaterTests
             p.Kill()
             p.WaitForExit()
         End Try
+        Dim dir As String = NewFolder("http://127.0.0.1:1/")
+        File.WriteAllText(Path.Combine(dir, "updateset.xml"), "<UPDATE><EXENAME>run.sh</EXENAME>")
+        Assert.True(StartPart(dir).WaitForExit(30000))
+        Assert.Equal("<UPDATE><EXENAME>run.sh</EXENAME>", File.ReadAllText(Path.Combine(dir, "updateset.xml")))
     End Sub
 
     <Fact>
     Public Sub UpdateDownloadsChangedFilesStampsThemAndStartsExename()
         Dim big(5000) As Byte
         Call New Random(1).NextBytes(big)
-        Dim site As New Dictionary(Of String, Byte()) From {{"/a.txt", Text.Encoding.ASCII.GetBytes("new a")}, {"/b.bin", big}}
-        site("/list.txt") = Text.Encoding.ASCII.GetBytes("files" & vbCrLf & Url & "a.txt" & vbCrLf & "a.txt" & vbCrLf & Url & "b.bin" & vbCrLf & "b.bin")
+        ' c.txt comes gzipped, so it arrives longer than the length the server gives.
+        Dim plain() As Byte = Text.Encoding.ASCII.GetBytes(New String("c"c, 3000)), zipped As New MemoryStream
+        Using z As New Compression.GZipStream(zipped, Compression.CompressionMode.Compress)
+            z.Write(plain, 0, plain.Length)
+        End Using
+        Dim site As New Dictionary(Of String, Byte()) From {{"/a.txt", Text.Encoding.ASCII.GetBytes("new a")}, {"/b.bin", big}, {"/c.gz", zipped.ToArray()}}
+        Dim list As String = "files" & vbCrLf & Url & "a.txt" & vbCrLf & "新.txt" & vbCrLf & Url & "b.bin" & vbCrLf & "b.bin" & vbCrLf & Url & "c.gz" & vbCrLf & "c.txt"
+        site("/list.txt") = Text.Encoding.UTF8.GetBytes(list)
         ServeSite(site)
         Dim dir As String = NewFolder(Url)
         Dim p As Process = Update(dir)
         Assert.True(p.WaitForExit(30000))
-        For Each name As String In {"a.txt", "b.bin"}
-            Assert.Equal(site("/" & name), File.ReadAllBytes(Path.Combine(dir, name)))
+        Dim want As New Dictionary(Of String, Byte()) From {{"新.txt", site("/a.txt")}, {"b.bin", big}, {"c.txt", plain}}
+        For Each name As String In want.Keys
+            Assert.Equal(want(name), File.ReadAllBytes(Path.Combine(dir, name)))
             Assert.Equal(Stamp, File.GetLastWriteTimeUtc(Path.Combine(dir, name)))
         Next
         Assert.True(File.Exists(Path.Combine(dir, "mark.txt")))
 
-        ' Again with the same dates: nothing is fetched, though the site's bytes differ, and EXENAME still starts.
+        ' Again with the same dates and a line break after the list: nothing is fetched, though the site's bytes differ, and EXENAME still starts.
         site("/a.txt") = Text.Encoding.ASCII.GetBytes("other")
+        site("/list.txt") = Text.Encoding.UTF8.GetBytes(list & vbCrLf)
         File.Delete(Path.Combine(dir, "mark.txt"))
         p = Update(dir)
         Assert.True(p.WaitForExit(30000))
-        Assert.Equal("new a", File.ReadAllText(Path.Combine(dir, "a.txt")))
+        Assert.Equal("new a", File.ReadAllText(Path.Combine(dir, "新.txt")))
         Assert.True(File.Exists(Path.Combine(dir, "mark.txt")))
     End Sub
 
     <Fact>
-    Public Sub UpdateStopsOnANameOutsideTheFolderOrAMissingFile()
+    Public Sub UpdateStopsOnANameOutsideTheFolderOrAMissingFileOrList()
         Dim site As New Dictionary(Of String, Byte()) From {{"/x.txt", Text.Encoding.ASCII.GetBytes("x")}}
         ServeSite(site)
-        For Each entry As String In {Url & "x.txt" & vbCrLf & "../x.txt", Url & "gone.txt" & vbCrLf & "gone.txt"}
+        ' The last, empty entry stands for a file list the site lacks.
+        For Each entry As String In {Url & "x.txt" & vbCrLf & "../x.txt", Url & "gone.txt" & vbCrLf & "gone.txt", ""}
             site("/list.txt") = Text.Encoding.ASCII.GetBytes("files" & vbCrLf & entry)
-            Dim dir As String = NewFolder(Url)
+            Dim dir As String = NewFolder(If(entry = "", Url & "gone/", Url))
             Dim p As Process = Update(dir)
             Try
                 Assert.False(p.WaitForExit(2000))
