@@ -114,19 +114,19 @@ Class downloadF
     Dim oCookie As New System.Net.CookieContainer
     Dim reStr As String = ""
     Delegate Sub getfile(ByVal dat() As Byte, ByVal i As Integer)
-    Private Sub byteGet(ByVal dat() As Byte, ByVal i As Integer) Handles webUse.GetDate
+    Private Sub byteGet(ByVal dat() As Byte, ByVal i As Integer) Handles webUse.GetData
         If Me.f.InvokeRequired Then
             Dim dr As New getfile(AddressOf byteGet)
             f.Invoke(dr, dat, i)
         Else
             Try
                 If i > 0 Then
-                    aa.Write(dat, 0, i)
+                    saveFile.Write(dat, 0, i)
                     UpDate.ProgressBar1.Value += i
                     UpDate.StepID.Text = UpDate.ProgressBar1.Value & "/" & filelen
                     Console.WriteLine(UpDate.ProgressBar1.Value)
                 Else
-                    aa.Close()
+                    saveFile.Close()
                     UpDate.DownloadDone = True
                 End If
             Catch ex As ArgumentException
@@ -137,16 +137,16 @@ Class downloadF
     Public durl As String
     Public filelen As Integer
     Public f As Form
-  Public  aa As System.IO.FileStream
+    Public saveFile As System.IO.FileStream
     Public saveName As String
     Public Sub Down()
         Try
-            aa = New System.IO.FileStream(saveName.Replace(Chr(10), ""), IO.FileMode.Create, IO.FileAccess.Write)
+            saveFile = New System.IO.FileStream(saveName.Replace(Chr(10), ""), IO.FileMode.Create, IO.FileAccess.Write)
             webUse.MySend_Recv("GET", durl, "", reByte, oCookie, reStr, True)
         Catch ex As Exception
             MsgBox("更新错误,请稍后重试!")
         Finally
-            If aa IsNot Nothing Then aa.Close()
+            If saveFile IsNot Nothing Then saveFile.Close()
         End Try
     End Sub
 

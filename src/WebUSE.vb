@@ -6,8 +6,8 @@ Imports System.IO.Compression
 Imports System.Text
 Public Class WebUSE
 
-    Public Delegate Sub GetDateEventHandler(ByVal dat() As Byte, ByVal i As Integer)
-    Public Event GetDate As GetDateEventHandler
+    Public Delegate Sub GetDataEventHandler(ByVal dat() As Byte, ByVal i As Integer)
+    Public Event GetData As GetDataEventHandler
     Public Function MySend_Recv(ByVal meth As String, ByVal url As String, ByVal reqStr As String, ByRef reqByte() As Byte, ByVal oCookie As CookieContainer, ByRef suStr As String, ByVal dodown As Boolean) As Byte()
         Dim oReq As HttpWebRequest = WebRequest.Create(url)
         Dim oResp As HttpWebResponse
@@ -67,10 +67,10 @@ Public Class WebUSE
         Dim tempbyt(0 To 1) As Byte
         If dodown Then
             i = oStem.Read(bytebuff, 0, 1024)
-            RaiseEvent GetDate(bytebuff, i)
+            RaiseEvent GetData(bytebuff, i)
             While i > 0
                 i = oStem.Read(bytebuff, 0, 1024)
-                RaiseEvent GetDate(bytebuff, i)
+                RaiseEvent GetData(bytebuff, i)
             End While
             oResp.Close()
             Return outbyte
