@@ -24,35 +24,35 @@ Public Class UpDate
             Exit Sub
         End If
         Dim filelistArr() As String = reStr.Split(Chr(13))
-        Dim i As Short
-        Dim i2 As Integer
-        For i2 = 1 To filelistArr.Length - 2 Step 2
-            i = 1
-GetNext:
+        Dim tries As Short
+        Dim urlLine As Integer
+        For urlLine = 1 To filelistArr.Length - 2 Step 2
+            tries = 1
+StartFile:
             DownloadDone = False
-            Label1.Text = (i2 + 1) / 2 & "/" & (filelistArr.Length - 1) \ 2
+            Label1.Text = (urlLine + 1) / 2 & "/" & (filelistArr.Length - 1) \ 2
 
             ProgressBar1.Value = 0
             Dim dobj As New downloadF
-            dobj.durl = filelistArr(i2)
-            If Not isInsideBase(filelistArr(i2 + 1).Replace(Chr(10), "")) Then
+            dobj.durl = filelistArr(urlLine)
+            If Not isInsideBase(filelistArr(urlLine + 1).Replace(Chr(10), "")) Then
                 MsgBox("更新失败!")
                 Button1.Enabled = True
                 Exit Sub
             End If
             Dim serDate As Date
-            dobj.filelen = WEBUSE.getFileLen(filelistArr(i2), serDate)
+            dobj.filelen = WEBUSE.getFileLen(filelistArr(urlLine), serDate)
             If dobj.filelen = 0 Then
                 MsgBox("文件不存在,更新失败!")
                 Button1.Enabled = True
                 Exit Sub
             End If
-            If serDate = getLastModify(filelistArr(i2 + 1).Replace(Chr(10), "")) Then
-                GoTo getnext2
+            If serDate = getLastModify(filelistArr(urlLine + 1).Replace(Chr(10), "")) Then
+                GoTo NextFile
             End If
             StepID.Text = "0/" & dobj.filelen
             ProgressBar1.Maximum = Math.Max(dobj.filelen, 0)
-            dobj.saveName = filelistArr(i2 + 1)
+            dobj.saveName = filelistArr(urlLine + 1)
             dobj.f = Me
             Dim t1 As New Thread(AddressOf dobj.Down)
             t1.Start()
@@ -60,9 +60,9 @@ GetNext:
                 Application.DoEvents()
                 If Not DownloadDone AndAlso t1.ThreadState = ThreadState.Stopped Then
                     DownloadDone = True
-                    i += 1
-                    If i <= 3 Then
-                        GoTo GetNext
+                    tries += 1
+                    If tries <= 3 Then
+                        GoTo StartFile
                     Else
                         MsgBox("更新超时,请稍后重试!")
                         Button1.Enabled = True
@@ -70,8 +70,8 @@ GetNext:
                     End If
                 End If
             End While
-            setLastModify(filelistArr(i2 + 1).Replace(Chr(10), ""), serDate)
-getnext2:
+            setLastModify(filelistArr(urlLine + 1).Replace(Chr(10), ""), serDate)
+NextFile:
         Next
         MsgBox("更新完成!确定后自动打开新版本程序!")
         Try
