@@ -23,7 +23,7 @@ Public Class UpDate
             Button1.Enabled = True
             Exit Sub
         End If
-        Dim filelistArr() As String = reStr.Split(Chr(13))
+        Dim filelistArr() As String = reStr.Split(ControlChars.Cr)
         Dim tries As Short
         Dim urlLine As Integer
         For urlLine = 1 To filelistArr.Length - 2 Step 2
@@ -35,7 +35,7 @@ StartFile:
             ProgressBar1.Value = 0
             Dim dobj As New downloadF
             dobj.durl = filelistArr(urlLine)
-            If Not isInsideBase(filelistArr(urlLine + 1).Replace(Chr(10), "")) Then
+            If Not isInsideBase(filelistArr(urlLine + 1).Replace(ControlChars.Lf, "")) Then
                 MsgBox("更新失败!")
                 Button1.Enabled = True
                 Exit Sub
@@ -47,7 +47,7 @@ StartFile:
                 Button1.Enabled = True
                 Exit Sub
             End If
-            If serDate = getLastModify(filelistArr(urlLine + 1).Replace(Chr(10), "")) Then
+            If serDate = getLastModify(filelistArr(urlLine + 1).Replace(ControlChars.Lf, "")) Then
                 GoTo NextFile
             End If
             StepID.Text = "0/" & dobj.filelen
@@ -70,7 +70,7 @@ StartFile:
                     End If
                 End If
             End While
-            setLastModify(filelistArr(urlLine + 1).Replace(Chr(10), ""), serDate)
+            setLastModify(filelistArr(urlLine + 1).Replace(ControlChars.Lf, ""), serDate)
 NextFile:
         Next
         MsgBox("更新完成!确定后自动打开新版本程序!")
@@ -141,7 +141,7 @@ Class downloadF
     Public saveName As String
     Public Sub Down()
         Try
-            saveFile = New System.IO.FileStream(saveName.Replace(Chr(10), ""), IO.FileMode.Create, IO.FileAccess.Write)
+            saveFile = New System.IO.FileStream(saveName.Replace(ControlChars.Lf, ""), IO.FileMode.Create, IO.FileAccess.Write)
             webUse.MySend_Recv("GET", durl, "", reByte, oCookie, reStr, True)
         Catch ex As Exception
             MsgBox("更新错误,请稍后重试!")

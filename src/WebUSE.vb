@@ -66,22 +66,22 @@ Public Class WebUSE
         Dim outbyte As Byte()
         Dim tempbyt(0 To 1) As Byte
         If dodown Then
-            i = oStem.Read(bytebuff, 0, 1024)
+            i = oStem.Read(bytebuff, 0, bytebuff.Length)
             RaiseEvent GetData(bytebuff, i)
             While i > 0
-                i = oStem.Read(bytebuff, 0, 1024)
+                i = oStem.Read(bytebuff, 0, bytebuff.Length)
                 RaiseEvent GetData(bytebuff, i)
             End While
             oResp.Close()
             Return outbyte
         Else
             Using memweb As New IO.MemoryStream
-                i = oStem.Read(bytebuff, 0, 1024)
+                i = oStem.Read(bytebuff, 0, bytebuff.Length)
 
                 While i > 0
                     dicNum += i
                     memweb.Write(bytebuff, 0, i)
-                    i = oStem.Read(bytebuff, 0, 1024)
+                    i = oStem.Read(bytebuff, 0, bytebuff.Length)
                 End While
                 outbyte = memweb.ToArray
             End Using
