@@ -61,10 +61,8 @@ Public Class WebUSE
         End Select
         Dim bytebuff As Byte() = New Byte(1023) {}
         Dim i As Integer
-        Dim dicNum As Integer = 0
 
         Dim outbyte As Byte()
-        Dim tempbyt(0 To 1) As Byte
         If dodown Then
             i = oStem.Read(bytebuff, 0, bytebuff.Length)
             RaiseEvent GetData(bytebuff, i)
@@ -79,14 +77,11 @@ Public Class WebUSE
                 i = oStem.Read(bytebuff, 0, bytebuff.Length)
 
                 While i > 0
-                    dicNum += i
                     memweb.Write(bytebuff, 0, i)
                     i = oStem.Read(bytebuff, 0, bytebuff.Length)
                 End While
                 outbyte = memweb.ToArray
             End Using
-            suStr = ""
-
             suStr = bytetToStr(outbyte, oResp.CharacterSet)
             oResp.Close()
             Return outbyte
@@ -95,19 +90,12 @@ Public Class WebUSE
 
     End Function
     Private Function bytetToStr(ByRef outbyte() As Byte, Optional ByVal endcode As String = "gb2312") As String
-        Dim tempV As String = ""
-        With Encoding.GetEncoding(endcode)
-            tempV = .GetString(outbyte)
-        End With
-        Return tempV
+        Return Encoding.GetEncoding(endcode).GetString(outbyte)
     End Function
     Public Function getFileLen(ByVal fileUrl As String, ByRef lastMod As Date) As Integer
         Dim oReq As HttpWebRequest = WebRequest.Create(fileUrl)
         Dim oResp As HttpWebResponse
         Dim oCookie As New CookieContainer
-        Dim oStemW As Stream
-
-        Dim oStem As Stream
 
         '转联接对像
         oReq.CookieContainer = oCookie
@@ -127,7 +115,6 @@ Public Class WebUSE
             Return 0
         End Try
         oCookie.Add(oResp.Cookies)
-        oStem = oResp.GetResponseStream
         lastMod = oResp.LastModified
         getFileLen = oResp.ContentLength
         oResp.Close()
