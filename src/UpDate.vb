@@ -24,10 +24,10 @@ Public Class UpDate
             Exit Sub
         End If
         Dim filelistArr() As String = reStr.Split(ControlChars.Cr)
-        Dim tries As Short
+        Dim i As Short
         Dim urlLine As Integer
         For urlLine = 1 To filelistArr.Length - 2 Step 2
-            tries = 1
+            i = 1
 StartFile:
             DownloadDone = False
             Label1.Text = (urlLine + 1) / 2 & "/" & (filelistArr.Length - 1) \ 2
@@ -60,8 +60,8 @@ StartFile:
                 Application.DoEvents()
                 If Not DownloadDone AndAlso t1.ThreadState = ThreadState.Stopped Then
                     DownloadDone = True
-                    tries += 1
-                    If tries <= 3 Then
+                    i += 1
+                    If i <= 3 Then
                         GoTo StartFile
                     Else
                         MsgBox("更新超时,请稍后重试!")
